@@ -516,6 +516,7 @@ Public Module DeviceControls
             Case Else
                 r = hs.CAPIControlHandler(AllControls(Index1))
         End Select
+        If r <> CAPI.CAPIControlResponse.All_Success Then Return "CAPIControlHandler failed for DevRef " & DevRef.ToString
         Return ""
 
     End Function

@@ -62,6 +62,10 @@ Public Class Hs3Tests
         Assert.Equal(100.0, Value(22))
         Assert.Equal("Invalid Value1 parameter = 75", ToggleDevice(hs, 22, 75, 0))
         Assert.Equal("Invalid Value2 parameter = 75", ToggleDevice(hs, 22, 0, 75))
+        ' A control that points at a ref the host does not hold is refused, and the value stays
+        hs.CAPIGetControl(22)(2).Ref = 99
+        Assert.Equal("CAPIControlHandler failed for DevRef 22", ToggleDevice(hs, 22, 100, 0))
+        Assert.Equal(100.0, Value(22))
     End Sub
 
     <Fact>
