@@ -670,10 +670,10 @@ Public Module DeviceControls
             Return 0
         End If
 
-        ' Codes 2, 3 and 4 are handled as Parent, Root and Feature as labeled. Any other code
-        ' falls through to the log and a result of 0 below.
-        Select Case CInt(d.Relationship(hs))
-            Case 2  'A Parent Device
+        ' Parent_Root, Standalone and Child are handled as Parent, Root and Feature as labeled. Any
+        ' other relationship falls through to the log and a result of 0 below.
+        Select Case d.Relationship(hs)
+            Case Enums.eRelationship.Parent_Root  'A Parent Device
                 'From the Device get the Device Ref of the device we need
                 Dim AssociatedDevices() As Integer = d.AssociatedDevices(hs)
                 If AssociatedDevices.Count = 0 Then
@@ -718,14 +718,14 @@ Public Module DeviceControls
                 hs.WriteLogEx("tenGlobalMethods", "GetFeatureRefByFullname>> Feature " & FeatureName & " was not found for Device " & DeviceName, "#FF0000")
                 Return 0
 
-            Case 3 ' A Root Device
+            Case Enums.eRelationship.Standalone ' A Root Device
                 If FeatureName.Length > 0 Then
                     hs.WriteLogEx("tenGlobalMethods", "GetFeatureRefByFullname>> A FeatureName was specified, but DeviceName is a Root Device, DeviceName=" & DeviceName, "#FF0000")
                     Return 0
                 End If
                 Return DevRefParent
 
-            Case 4 ' A Feature
+            Case Enums.eRelationship.Child ' A Feature
                 hs.WriteLogEx("tenGlobalMethods", "GetFeatureRefByFullname>> DeviceName appears to be a Feature: " & DeviceName, "#FF0000")
                 Return 0
         End Select
