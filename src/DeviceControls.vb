@@ -85,8 +85,7 @@ Public Module DeviceControls
         Trace(hs4, "Found the ON control, ready to issue SendControlForFeatureByValue for Value: " & TargetControl.TargetValue.ToString)
 
         ' The control is used only for its TargetValue; the command goes out by value.
-        Dim OK1 As Boolean = hs4.SendControlForFeatureByValue(FeatureRef, TargetControl.TargetValue)
-        If Not OK1 Then
+        If Not hs4.SendControlForFeatureByValue(FeatureRef, TargetControl.TargetValue) Then
             hs4.WriteLog(Logging.ELogType.Error, "SendControlForFeatureByValue failed for FeatureRef " & FeatureRef.ToString, "tenGlobalMethods.DeviceOn")
             Return "SendControlForFeatureByValue failed for FeatureRef " & FeatureRef.ToString
         Else
@@ -255,8 +254,7 @@ Public Module DeviceControls
             Return "Could Not Find an OFF Control for FeatureRef " & FeatureRef.ToString
         End If
 
-        Dim OK1 As Boolean = hs4.SendControlForFeatureByValue(FeatureRef, TargetControl.TargetValue)
-        If Not OK1 Then
+        If Not hs4.SendControlForFeatureByValue(FeatureRef, TargetControl.TargetValue) Then
             hs4.WriteLog(Logging.ELogType.Error, "SendControlForFeatureByValue failed for DevRef " & FeatureRef.ToString, "tenGlobalMethods.DeviceOff")
             Return "SendControlForFeatureByValue failed for DevRef " & FeatureRef.ToString
         End If
@@ -386,8 +384,7 @@ Public Module DeviceControls
         Dim DimValue As Double = Math.Round((MaxDim - MinDim) * (Percent / 100) + MinDim)
         Console.WriteLine("DimValue " & DimValue.ToString)
 
-        Dim OK1 As Boolean = hs4.SendControlForFeatureByValue(FeatureRef, DimValue)
-        If Not OK1 Then
+        If Not hs4.SendControlForFeatureByValue(FeatureRef, DimValue) Then
             hs4.WriteLog(Logging.ELogType.Error, "SendControlForFeatureByValue failed for DevRef " & FeatureRef.ToString & ". TargetValue: " & DimValue.ToString, "tenGlobalMethods.DeviceDim")
             Return "SendControlForFeatureByValue failed for DevRef " & FeatureRef.ToString
         End If
@@ -548,24 +545,20 @@ Public Module DeviceControls
         End If
 
         'Determine which Control to select
-        Dim r As Boolean
         ' A current value that matches neither goes to Value1. Example: Value1 0, Value2 100 and a
         ' current value of 40 send 0. If Value1 equals Value2, the first case matches and that
         ' same value is sent again.
         Select Case CurrentValue
             Case Value1
-                r = hs4.SendControlForFeatureByValue(DevRef, Value2)
-                If Not r Then
+                If Not hs4.SendControlForFeatureByValue(DevRef, Value2) Then
                     Return "SendControlForFeatureByValue failed for Value " & Value2.ToString
                 End If
             Case Value2
-                r = hs4.SendControlForFeatureByValue(DevRef, Value1)
-                If Not r Then
+                If Not hs4.SendControlForFeatureByValue(DevRef, Value1) Then
                     Return "SendControlForFeatureByValue failed for Value " & Value1.ToString
                 End If
             Case Else
-                r = hs4.SendControlForFeatureByValue(DevRef, Value1)
-                If Not r Then
+                If Not hs4.SendControlForFeatureByValue(DevRef, Value1) Then
                     Return "SendControlForFeatureByValue failed for Value " & Value1.ToString
                 End If
         End Select
@@ -814,9 +807,8 @@ Public Module DeviceControls
             'Look For Name
             If kvp.Value = CatName Then
                 Dim RefsList As List(Of Integer)
-                Dim CatID As String = kvp.Key
                 Try
-                    RefsList = hs4.GetRefsByCategoryId(CatID)
+                    RefsList = hs4.GetRefsByCategoryId(kvp.Key)
                 Catch ex As Exception
                     hs4.WriteLog(Logging.ELogType.Error, "GetRefsByCategory (for Category " & kvp.Value & ") exception" & ex.Message, "GetRefsByCategoryName")
                     Return EmptyList
