@@ -503,17 +503,17 @@ Public Module DeviceControls
         End If
 
         'Determine which Control to select
-        Dim r As CAPI.CAPIControlResponse
+        Dim Response As CAPI.CAPIControlResponse
         ' A current value that matches neither goes to the control for Value1.
         Select Case CurrentValue
             Case Value1
-                r = hs.CAPIControlHandler(AllControls(Index2))
+                Response = hs.CAPIControlHandler(AllControls(Index2))
             Case Value2
-                r = hs.CAPIControlHandler(AllControls(Index1))
+                Response = hs.CAPIControlHandler(AllControls(Index1))
             Case Else
-                r = hs.CAPIControlHandler(AllControls(Index1))
+                Response = hs.CAPIControlHandler(AllControls(Index1))
         End Select
-        If r <> CAPI.CAPIControlResponse.All_Success Then Return "CAPIControlHandler failed for DevRef " & DevRef.ToString
+        If Response <> CAPI.CAPIControlResponse.All_Success Then Return "CAPIControlHandler failed for DevRef " & DevRef.ToString
         Return ""
 
     End Function
@@ -1167,20 +1167,20 @@ Public Module DeviceControls
             Return False
         End If
         Dim OffControl As Devices.Controls.StatusControl = Nothing
-        Dim ControlExists As Boolean
+        Dim OffControlExists As Boolean
         If TheFeature.HasControlForUse(Devices.Controls.EControlUse.Off) Then
             OffControl = TheFeature.GetFirstControlForUse(Devices.Controls.EControlUse.Off)
             If IsNothing(OffControl) Then
-                ControlExists = False
+                OffControlExists = False
             Else
-                ControlExists = True
+                OffControlExists = True
             End If
         Else
-            ControlExists = False
+            OffControlExists = False
         End If
         ' The first test is that the value equals the target of the first Off-use control. If that
         ' fails, or there is no Off control, the displayed status is checked for OFF in any case.
-        If ControlExists Then
+        If OffControlExists Then
             If TheFeature.Value = OffControl.TargetValue Then
                 Return True
             End If
