@@ -322,7 +322,7 @@ Public Module DeviceControls
                               Optional CheckFirst As Boolean = False,
                               Optional UseControlLabel As Boolean = True) As String
 
-        'Turns a devices off in a collection of CategoryAttributes
+        'Turns a devices off in a collection of Categories
         ' If CheckFirst is True, then the device's current value is checked first, and no action is taken if it is already Off
         ' If UseControlLabel is True, then a search is made for an OFF control if no "primary OFF" control can be found
 
@@ -422,7 +422,7 @@ Public Module DeviceControls
                               Category As String,
                               Percent As Double) As String
 
-        'Dims Devices with Features in a CategoryAttribute, to a certain percent of the range of DIM Control between MIN and MAX.
+        'Dims Devices with Features in a Category, to a certain percent of the range of DIM Control between MIN and MAX.
 
         Dim Result As String
         Dim AllOK As Boolean = True
@@ -446,7 +446,7 @@ Public Module DeviceControls
                               Categories As String(),
                               Percent As Double) As String
 
-        'Dims Devices with Features in a collection of CategoryAttributes, to a certain Percent of the range of DIM Control between MIN and MAX.
+        'Dims Devices with Features in a collection of Categories, to a certain Percent of the range of DIM Control between MIN and MAX.
 
         If IsNothing(hs4) Then Return "hs4 parameter is invalid"
 
@@ -833,7 +833,7 @@ Public Module DeviceControls
 
 #End Region
 
-#Region "Combaring lists of Refs"
+#Region "Comparing lists of Refs"
 
     ''' <summary>
     ''' Intersect keeps List1's order and drops duplicates. Example: {3,1,3,2} and {2,3} give {3,2}.
@@ -985,7 +985,7 @@ Public Module DeviceControls
                                      SaveName As String,
                                      Category As String) As String
 
-        'Saves the State of all Devices in a CategoryAttribute
+        'Saves the State of all Devices in a Category
         '  If a Device has a Range as the TargetValue, then the Device's Value property must also be within that range.
         If IsNothing(hs4) Then Return "hs4 parameter is invalid"
 
@@ -1027,7 +1027,7 @@ Public Module DeviceControls
                                      SaveName As String,
                                      Categories As String()) As String
 
-        'Saves the State of all Devices in one or more CategoriesAttributes
+        'Saves the State of all Devices in one or more Categories
         '  If a Device has a Range as the TargetValue, then the Device's Value property must also be within that range.
 
         If IsNothing(hs4) Then Return "hs4 parameter is invalid"
@@ -1238,7 +1238,7 @@ Public Module DeviceControls
     Public Function AreAllOff(hs4 As HomeSeer.PluginSdk.IHsController,
                               Categories As String()) As Boolean
 
-        'This method returns True if ALL Features in the collection of CategoryAttributes are OFF
+        'This method returns True if ALL Features in the collection of Categories are OFF
 
         If IsNothing(hs4) Then Return False
 
